@@ -231,6 +231,17 @@ Partial Friend Class frmIFP
     Private REF_data_table(1024) As String
     Private Ref_data_table_no As Integer
 
+    Private Sub Prg_table_load()
+        ' REF_data.txt: one entry a line, "@" records up to the "*" line that ends the table.
+        Dim Lines() As String = ReadAllText("REF_data.txt").Replace(vbCr, "").Split(vbLf)
+        Ref_data_table_no = 0
+        Do While Lines(Ref_data_table_no) <> "*"
+            REF_data_table(Ref_data_table_no) = Lines(Ref_data_table_no)
+            If Strings.Left(Lines(Ref_data_table_no), 1) = "@" Then prgBar1.Maximum = Ref_data_table_no
+            Ref_data_table_no += 1
+        Loop
+        REF_data_table(Ref_data_table_no) = "*"
+    End Sub
 
     Private Sub cmdIOcheck_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdIOcheck.Click
         If Link_flag = False Then

@@ -280,7 +280,7 @@ TX_out_Error:
     Private Sub cmdResetSystem()
         If Link_flag Then        'Off line
             File_trans_on()
-            Tx_buff = ""
+            Tx_buff = Chr(2) & Chr(5) & "Rs" & Chr(3)
             TX_out()
             Ack_chk()
             If Ack_flag = True Then
@@ -314,7 +314,7 @@ TX_out_Error:
     Private Sub Connect()
         If Link_flag Then
             File_trans_on()
-            Tx_buff = ""
+            Tx_buff = Chr(2) & Chr(5) & "Cn" & Chr(3)
             TX_out()
             Ack_chk()
             If Ack_flag = False Then
@@ -330,7 +330,7 @@ TX_out_Error:
         If Link_flag Then
             Dim count As Int16
             File_trans_on()
-            Tx_buff = ""                'Command
+            Tx_buff = Chr(2) & Chr(5) & "Sn" & Chr(3)                'Command
             TX_out()
             Ack_chk()                   'NO Ack
             If Ack_flag Then
@@ -355,7 +355,7 @@ TX_out_Error:
         If Link_flag Then
             File_trans_on()                 'Version A
             Do
-                Tx_buff = ""                'Command
+                Tx_buff = Chr(2) & Chr(5) & "Va" & Chr(3)                'Command
                 TX_out()
                 Ack_chk()                   'Ack
                 If Ack_flag Then
@@ -374,7 +374,7 @@ TX_out_Error:
                 Ack_flag = False
             Loop
             Do
-                Tx_buff = ""
+                Tx_buff = Chr(2) & Chr(5) & "Vb" & Chr(3)
                 TX_out()
                 Ack_chk()
                 If Ack_flag Then
@@ -404,6 +404,8 @@ TX_out_Error:
         Ack_flag = False
         While (Timer - T) < 4
             If Ack_flag Then Exit Sub
+            ' Mono's SerialPort raises no DataReceived: hand waiting bytes to Receiver here.
+            If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso SerialPort1.IsOpen AndAlso SerialPort1.BytesToRead > 0 Then Receiver(SerialPort1, Nothing)
             Application.DoEvents()
         End While
     End Sub
@@ -462,7 +464,7 @@ ErrorHandler:
             SerialPort1.ReadBufferSize = 9600
             SerialPort1.Open()
             If SerialPort1.IsOpen Then
-                Tx_buff = ""
+                Tx_buff = Chr(2) & Chr(5) & "Lk" & Chr(3)
                 TX_out()
                 Dim check_re As String = ""
                 For ii = 1 To 10000
@@ -506,7 +508,7 @@ ErrorHandler:
     Private Sub Erase_flash()
         If Link_flag = True Then
             File_trans_on()
-            Tx_buff = ""                'Command
+            Tx_buff = Chr(2) & Chr(5) & "Ef" & Chr(3)                'Command
             TX_out()
             txtProgress.Text = "Erasing..."
             Ack_chk()                   'NO Ack

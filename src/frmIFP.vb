@@ -246,6 +246,7 @@ Partial Friend Class frmIFP
     Private Sub cmdIOcheck_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdIOcheck.Click
         If Link_flag = False Then
             Open_port()
+            AddHandler SerialPort1.DataReceived, COMDelegate
             If Link_flag = False Then Exit Sub
             Getinfo()
             Read_ver()
@@ -371,6 +372,7 @@ TX_out_Error:
                     Link_flag = False
                     Exit Do
                 End If
+                Rx_buff_clr()
                 Ack_flag = False
             Loop
             Do
@@ -388,6 +390,7 @@ TX_out_Error:
                     Link_flag = False
                     Exit Do
                 End If
+                Rx_buff_clr()
                 Ack_flag = False
             Loop
         Else
@@ -402,7 +405,7 @@ TX_out_Error:
         Dim T As Object
         T = Timer
         Ack_flag = False
-        While (Timer - T) < 4
+        While (Timer - T + 86400) Mod 86400 < 4
             If Ack_flag Then Exit Sub
             ' Mono's SerialPort raises no DataReceived: hand waiting bytes to Receiver here.
             If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso SerialPort1.IsOpen AndAlso SerialPort1.BytesToRead > 0 Then Receiver(SerialPort1, Nothing)
@@ -445,6 +448,7 @@ ErrorHandler:
 
     Private Sub Open_port()
         On Error Resume Next
+        RemoveHandler SerialPort1.DataReceived, COMDelegate     'The probe below reads the reply itself.
         txtProgress.Text = ""
         prgBar1.Value = 0
         Dim Pt_str As String
@@ -481,6 +485,7 @@ ErrorHandler:
 
                     If check_re = Chr(21) Then
                         MsgBox("System Analyzer not in Main menu.", vbExclamation, "System Analyzer")
+                        SerialPort1.Close()
                         btnWrite.Enabled = False                                     'Program
                         cmdIOcheck.Text = "Connect"
                         Exit Sub
@@ -543,6 +548,11 @@ ErrorHandler:
         Dim Res_data As String
         File_trans_on()
         Erase_flash()
+        If Ack_flag = False Then
+            cmdIOcheck.Enabled = True
+            Link_flag = False
+            Exit Sub
+        End If
         Delay_ms(200)
         Rx_buff_clr()
         txtProgress.Text = "Writing..."
@@ -593,6 +603,10 @@ ErrorHandler:
         File_trans_off()
         Exit Sub
 ErrorHandler:
+        MsgBox("Err No : " + Str(Err.Number) + vbCr + ErrorToString())
+        txtProgress.Text = "Writing error."
+        cmdIOcheck.Enabled = True
+        Link_flag = False
     End Sub
 
 End Class

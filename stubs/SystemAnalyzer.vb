@@ -2,8 +2,9 @@
 ' It makes a pseudo-terminal, links it as COM3 (or the name given) in the folder given, and
 ' answers the program's frames from its own state: the serial number and both versions from
 ' its command line, and a flash held in memory.
-'   mono SystemAnalyzer.exe FOLDER SERIAL VERSION_A VERSION_B [--port NAME] [--not-in-menu] [--bad-readback]
-' --not-in-menu answers "Lk" with Chr(21); --bad-readback alters each record that "Rp" sends back.
+'   mono SystemAnalyzer.exe FOLDER SERIAL VERSION_A VERSION_B [--port NAME] [--not-in-menu] [--bad-readback] [--no-erase] [--ack-first-va]
+' --not-in-menu answers "Lk" with Chr(21); --bad-readback alters each record that "Rp" sends back;
+' --no-erase leaves "Ef" unanswered; --ack-first-va answers the first "Va" with a bare Chr(6).
 ' Each command it handles is printed, and the address of each record it stores.
 Module SystemAnalyzer
     Declare Function posix_openpt Lib "libc" (ByVal flags As Integer) As Integer
@@ -20,11 +21,14 @@ Module SystemAnalyzer
 
     Private Master As Integer
     Private ReadOnly Flash As New Dictionary(Of String, String)
+    Private NoErase, AckFirstVa As Boolean
 
     Function Main(ByVal args() As String) As Integer
         Dim Options As New List(Of String)(args)
         Dim NotInMenu As Boolean = Options.Remove("--not-in-menu")
         Dim BadReadback As Boolean = Options.Remove("--bad-readback")
+        NoErase = Options.Remove("--no-erase")
+        AckFirstVa = Options.Remove("--ack-first-va")
         Dim PortName As String = "COM3"
         Dim At As Integer = Options.IndexOf("--port")
         If At >= 0 Then
@@ -32,7 +36,7 @@ Module SystemAnalyzer
             Options.RemoveRange(At, 2)
         End If
         If Options.Count <> 4 Then
-            Console.Error.WriteLine("usage: SystemAnalyzer.exe FOLDER SERIAL VERSION_A VERSION_B [--port NAME] [--not-in-menu] [--bad-readback]")
+            Console.Error.WriteLine("usage: SystemAnalyzer.exe FOLDER SERIAL VERSION_A VERSION_B [--port NAME] [--not-in-menu] [--bad-readback] [--no-erase] [--ack-first-va]")
             Return 2
         End If
 
@@ -76,12 +80,14 @@ Module SystemAnalyzer
             Case "Sn"
                 Send(Reply("Sn", Options(1)))
             Case "Va"
-                Send(Reply("Va", Options(2)))
+                Send(If(AckFirstVa, ACK, Reply("Va", Options(2))))
+                AckFirstVa = False
             Case "Vb"
                 Send(Reply("Vb", Options(3)))
             Case "Cn"
                 Send(ACK)
             Case "Ef"
+                If NoErase Then Return
                 Flash.Clear()
                 Send(ACK)
             Case "Sf"

@@ -96,6 +96,22 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
+    Public Sub ConnectAsksAgainForAVersionAnsweredWithoutAFrame()
+        Connect("--ack-first-va")
+        Assert.Equal("1.20", Window.txtVer.Text)
+        Assert.Equal("R7", Window.txtRefver.Text)
+    End Sub
+
+    <Fact>
+    Public Sub ProgramWritesNothingWhenTheEraseIsNotAcknowledged()
+        Connect("--no-erase")
+        Window.btnWrite.PerformClick()
+        Assert.Contains("Time out.", Progress)
+        Assert.DoesNotContain("Upgrade complete.", Progress)
+        Assert.DoesNotContain("Sf", DeviceLog())
+    End Sub
+
+    <Fact>
     Public Sub ProgramCancelledErasesAndWritesNothing()
         Connect()
         Answer = DialogResult.Cancel

@@ -37,6 +37,7 @@ Public Class DeviceTests
     ' What the stand-in printed: each command it handled, "stored ADDRESS" for each record.
     Private Function DeviceLog() As String()
         Device.Kill()
+        Device.WaitForExit()
         Return Device.StandardOutput.ReadToEnd().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 

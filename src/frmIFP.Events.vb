@@ -3,7 +3,7 @@ Option Explicit On
 Partial Friend Class frmIFP
     Inherits System.Windows.Forms.Form
 
-    Private Sub frmRef_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmIFP_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Serial = Space(30)
         txtSerial.Text = ""
         txtVer.Text = ""

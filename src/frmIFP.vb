@@ -545,7 +545,6 @@ ErrorHandler:
         If Res = vbCancel Then Exit Sub
         Dim i As Int16
         Dim Tmp_data As String
-        Dim Res_data As String
         File_trans_on()
         Erase_flash()
         If Ack_flag = False Then
@@ -561,8 +560,6 @@ ErrorHandler:
             If Tmp_data = "*" Then Exit For
             If Mid(Tmp_data, 1, 1) = "@" Then
                 Tmp_data = Chr(2) & "PSf" & Tmp_data & Chr(3)
-                Res_data = ""
-                Res_data = "0" & Mid(Tmp_data, 6, 4) & "0"
                 Tx_buff = Tmp_data
                 TX_out()
                 Ack_chk()

@@ -402,8 +402,7 @@ TX_out_Error:
     End Sub
 
     Private Sub Ack_chk()
-        Dim T As Object
-        T = Timer
+        Dim T As Double = Timer
         Ack_flag = False
         While (Timer - T + 86400) Mod 86400 < 4
             If Ack_flag Then Exit Sub
